@@ -96,15 +96,21 @@ Partial Public Class ListControl
                         System.Diagnostics.Debug.WriteLine("---------------> " & VideoSpecs)
                     End If
                 Next
+                ' A file with no duration or no video stream, such as an audio file, or one that
+                ' ffmpeg could not read, is not added.
+                If Duration = "" Or VideoSpecs = "" Then
+                    MessageBox.Show("No video was found in " & filename & ".", "Mobile Video Converter", System.Windows.MessageBoxButton.OK, MessageBoxImage.Warning)
+                    Continue For
+                End If
 
                 ' A trimmed line such as "Duration: 00:01:23.45, start: ..." gives "00:01:23.45,"
                 ' as its second token, and the trailing comma is then dropped.
                 Duration = Duration.Split(" ")(1)
                 Duration = Duration.Substring(0, Duration.Length - 1)
 
-                ' This expects the frame size to be the sixth space-separated token of the Video
-                ' line. For example, "640x480," gives 640 and 480 once the comma is removed.
-                Dim RealVideoSpecs As String = VideoSpecs.Split(" ")(5)
+                ' The frame size is the space-separated token of the Video line that reads like
+                ' "640x480,", which gives 640 and 480 once the comma is removed.
+                Dim RealVideoSpecs As String = Array.Find(VideoSpecs.Split(" "), Function(s) System.Text.RegularExpressions.Regex.IsMatch(s, "^\d+x\d+,?$"))
                 Dim Parts() As String = RealVideoSpecs.Split("x")
                 System.Diagnostics.Debug.WriteLine("---------------> " & VideoSpecs)
                 OriginalWidth = Convert.ToInt32(Parts(0))
@@ -135,11 +141,11 @@ Partial Public Class ListControl
 
     ''' <summary>
     ''' With only an input file, ffmpeg prints the file details to standard error and exits. Any
-    ''' exception is swallowed, and Nothing is returned.
+    ''' exception is swallowed, and an empty string is returned.
     ''' </summary>
     Private Function getAllSpecs(ByVal FileName As String) As String
         Dim p As New System.Diagnostics.Process
-        Dim AllSpecs As String = Nothing
+        Dim AllSpecs As String = ""
         Try
             p.StartInfo.FileName = StartPath & "\ffmpeg.exe"
             p.StartInfo.Arguments = "-i """ & FileName & """"
@@ -225,9 +231,13 @@ Partial Public Class ListControl
             PadBottom = PadColor + 1
         End If
         ' The output keeps the source name with an .avi extension and goes into the target folder.
-        ' The -y option overwrites any existing file.
+        ' The -y option overwrites any existing file, but never the source itself.
         Dim TargetFile As String = fi.Name
-        TargetFile = TargetFile.Replace(fi.Extension, ".avi")
+        TargetFile = System.IO.Path.ChangeExtension(TargetFile, ".avi")
+        If String.Compare(New System.IO.FileInfo(txtTarget.Text & "\" & TargetFile).FullName, fi.FullName, True) = 0 Then
+            li.SetError()
+            Exit Sub
+        End If
         p.StartInfo.Arguments = "-y -i """ + FilePath + """ -padtop " & PadTop & " -padbottom " & PadBottom & " -padcolor 000000 -vcodec mpeg4 -s 320x" & TargetHeight & " -aspect 4:3 """ & txtTarget.Text & "\" & TargetFile & """"
         p.StartInfo.UseShellExecute = False
         p.StartInfo.CreateNoWindow = True

@@ -29,8 +29,12 @@ Partial Public Class Window1
         Dim FileName As String = fi.Name
         ' The output keeps the source name with the extension swapped, in the target folder:
         ' "clip.mov" becomes "<target>\clip.avi".
-        FileName = txtTarget.Text & "\" & FileName.Replace(fi.Extension, ".avi")
+        FileName = txtTarget.Text & "\" & System.IO.Path.ChangeExtension(FileName, ".avi")
         fo = New FileInfo(FileName)
+        If String.Compare(fo.FullName, fi.FullName, True) = 0 Then
+            MessageBox.Show("The resulting file would replace the source file. Choose another target folder.", Me.Title, MessageBoxButton.OK, MessageBoxImage.Warning)
+            Exit Sub
+        End If
         If fo.Exists Then
             If MessageBox.Show("Resulting file already exists. Overwrite?", Me.Title, MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then
                 Exit Sub
@@ -45,7 +49,7 @@ Partial Public Class Window1
         btnConvert.IsEnabled = False
         btnClose.IsEnabled = False
 
-        ConvertVideo()
+        Dim Converted As Boolean = ConvertVideo()
 
         ProgressBar1.Value = 0
 
@@ -54,7 +58,11 @@ Partial Public Class Window1
         btnConvert.IsEnabled = True
         btnClose.IsEnabled = True
 
-        MessageBox.Show("Convert finished", Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
+        If Converted Then
+            MessageBox.Show("Convert finished", Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
+        Else
+            MessageBox.Show("Convert failed", Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
+        End If
 
         ' ffmpeg -y -i sourve.avi -padtop <sizetop> -padbottom <sizebottom> -padcolor 000000 -vcodec mpeg4 -s 320x<height> -aspect 4:3 target.avi
 
@@ -73,6 +81,8 @@ Partial Public Class Window1
             Debug.WriteLine(AllSpecs)
 
             Dim lines As String() = AllSpecs.Split(vbCrLf)
+            _duration = Nothing
+            _video = Nothing
             For i As Integer = 0 To lines.Length - 1
                 If lines(i).Contains("Duration:") Then _duration = lines(i).Trim
                 If lines(i).Contains("Video:") Then
@@ -81,15 +91,22 @@ Partial Public Class Window1
 
                 End If
             Next
+            ' A file with no duration or no video stream, such as an audio file, cannot be converted.
+            If _duration Is Nothing Or _video Is Nothing Then
+                MessageBox.Show("No video was found in " & fDialog.FileName & ".", Me.Title, MessageBoxButton.OK, MessageBoxImage.Warning)
+                txtSource.Text = ""
+                btnConvert.IsEnabled = False
+                Exit Sub
+            End If
             Dim t As String() = _duration.Split(" ")
             ' The duration line reads like "Duration: 00:01:23.45, start: ...", so the second
             ' token minus its trailing comma gives "00:01:23.45".
             _duration = t(1).Substring(0, t(1).Length - 1)
 
             Dim k As String() = _video.Split(" ")
-            ' The sixth space-separated token of the Video line is taken as the picture size, e.g.
-            ' "640x480,"; the comma is stripped when the height is parsed.
-            _video = k(5)
+            ' The space-separated token of the Video line that reads like "640x480," is taken as the
+            ' picture size; the comma is stripped when the height is parsed.
+            _video = Array.Find(k, Function(s) System.Text.RegularExpressions.Regex.IsMatch(s, "^\d+x\d+,?$"))
 
             Dim resol As String() = _video.Split("x")
             Debug.WriteLine("---------------> " & _video)
@@ -137,7 +154,7 @@ Partial Public Class Window1
         Return str
     End Function
 
-    Private Sub ConvertVideo()
+    Private Function ConvertVideo() As Boolean
         ' The bar runs in seconds, from 0 to the source duration.
         ProgressBar1.Maximum = GetSeconds(_duration)
         Dim sr As StreamReader
@@ -147,7 +164,7 @@ Partial Public Class Window1
         'parameters so that it converts our file
         Dim fi As New FileInfo(txtSource.Text)
         Dim FileName As String = fi.Name
-        FileName = FileName.Replace(fi.Extension, ".avi")
+        FileName = System.IO.Path.ChangeExtension(FileName, ".avi")
 
         Dim myProcess As New Process()
         myProcess.StartInfo.FileName = StartPath + "\ffmpeg.exe"
@@ -219,10 +236,12 @@ Partial Public Class Window1
 
 
 
-        'Wait for our video to be done
+        'Wait for our video to be done; ffmpeg exits with 0 only when the conversion succeeded
         myProcess.WaitForExit()
+        Dim Succeeded As Boolean = myProcess.ExitCode = 0
         myProcess.Close()
-    End Sub
+        Return Succeeded
+    End Function
 
     Private Function GetSeconds(ByVal t As String) As Double
         ' Expects "hh:mm:ss" with optional fractions: "00:01:23.45" gives 83.45.
