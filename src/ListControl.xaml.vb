@@ -208,7 +208,7 @@ Partial Public Class ListControl
 
         Dim p As New System.Diagnostics.Process
         p.StartInfo.FileName = StartPath & "\ffmpeg.exe"
-        Dim PadColor As Integer = 0
+        Dim PadSize As Integer = 0
         Dim PadTop As Integer = 0
         Dim PadBottom As Integer = 0
 
@@ -222,13 +222,13 @@ Partial Public Class ListControl
         ' the padding becomes top 30 and bottom 32. Both pads stay even and still total 62. Frames
         ' of 240 or taller get no padding.
         If TargetHeight < 240 Then
-            PadColor = Str(Int((240 - TargetHeight) / 2))
+            PadSize = Int((240 - TargetHeight) / 2)
         End If
-        PadTop = PadColor
-        PadBottom = PadColor
-        If Not PadColor / 2 = PadColor \ 2 Then
-            PadTop = PadColor - 1
-            PadBottom = PadColor + 1
+        PadTop = PadSize
+        PadBottom = PadSize
+        If Not PadSize / 2 = PadSize \ 2 Then
+            PadTop = PadSize - 1
+            PadBottom = PadSize + 1
         End If
         ' The output keeps the source name with an .avi extension and goes into the target folder.
         ' The -y option overwrites any existing file, but never the source itself.

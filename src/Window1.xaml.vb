@@ -170,7 +170,7 @@ Partial Public Class Window1
         myProcess.StartInfo.FileName = StartPath + "\ffmpeg.exe"
 
 
-        Dim t_width As Integer = 0
+        Dim PadSize As Integer = 0
         ' Scale to 320 pixels wide while keeping the aspect ratio: 720x480 gives Int(213.33) =
         ' 213.
         Dim t_height As Integer = Int(320 / _width * _height)
@@ -190,22 +190,22 @@ Partial Public Class Window1
         ' Result: Padding size
         If t_height < 240 Then
             ' Padding per side fills the frame to 240 high: (240 - 214) / 2 = 13.
-            t_width = Str(Int((240 - t_height) / 2))
+            PadSize = Int((240 - t_height) / 2)
         End If
 
-        Dim tom_p As Integer = t_width
-        Dim bot_p As Integer = t_width
+        Dim PadTop As Integer = PadSize
+        Dim PadBottom As Integer = PadSize
 
         ' If the padding is not even, make both sides even
         ' --------------------------------------------------
-        If t_width / 2 <> t_width \ 2 Then
+        If PadSize / 2 <> PadSize \ 2 Then
             ' An odd padding moves one pixel from top to bottom, so 13 becomes 12 and 14; the
             ' total of 26 still gives 214 + 26 = 240.
-            tom_p = t_width - 1
-            bot_p = t_width + 1
+            PadTop = PadSize - 1
+            PadBottom = PadSize + 1
         End If
 
-        myProcess.StartInfo.Arguments = "-y -i " + """" + txtSource.Text + """" + " -padtop " & tom_p.ToString & " -padbottom " & bot_p.ToString & " -padcolor 000000 -vcodec mpeg4 -s 320x" & t_height.ToString & " -aspect 4:3 """ + txtTarget.Text + "\" + FileName + """"
+        myProcess.StartInfo.Arguments = "-y -i " + """" + txtSource.Text + """" + " -padtop " & PadTop.ToString & " -padbottom " & PadBottom.ToString & " -padcolor 000000 -vcodec mpeg4 -s 320x" & t_height.ToString & " -aspect 4:3 """ + txtTarget.Text + "\" + FileName + """"
 
         myProcess.StartInfo.UseShellExecute = False
         myProcess.StartInfo.CreateNoWindow = True
