@@ -106,7 +106,7 @@ Partial Public Class ListItemControl
         ProgressBar.Visibility = Windows.Visibility.Visible
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnDelete.Click
+    Private Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnDelete.Click
         ' The item removes itself from its parent StackPanel before raising Deleted, so handlers
         ' count only the remaining items.
         Dim sp As StackPanel = DirectCast(Me.Parent, StackPanel)
