@@ -200,7 +200,7 @@ Partial Public Class ListControl
 
 #End Region
 
-#Region "Vide Converter"
+#Region "Video Converter"
     Private Sub ConvertVideo(ByRef li As ListItemControl, ByVal FilePath As String, ByVal Width As Integer, ByVal Height As Integer, ByVal Duration As String, ByVal Video As String)
 
         Dim TotalSeconds As Double = GetSeconds(Duration)
@@ -244,7 +244,7 @@ Partial Public Class ListControl
         p.StartInfo.RedirectStandardError = True
         p.Start()
         Dim oStreamReader As System.IO.StreamReader = p.StandardError
-        Dim Percentage As Double = 0
+        Dim SecondsDone As Double = 0
         ' Each progress line is read as it arrives. The text between "time=" and "bitrate=" is
         ' passed to Val and shown as seconds done out of TotalSeconds.
         Do While Not oStreamReader.EndOfStream
@@ -255,7 +255,7 @@ Partial Public Class ListControl
                 Dim po As Integer = line.Substring(p1).IndexOf("bitrate=")
                 Dim s As String = line.Substring(p1, po - 1).Replace("time=", "")
                 li.Progress(Val(s), TotalSeconds)
-                Percentage = Val(s)
+                SecondsDone = Val(s)
             End If
         Loop
 
@@ -264,7 +264,7 @@ Partial Public Class ListControl
 
         ' If no progress value other than zero was read, the file is marked as failed. Only an
         ' output file of zero length is deleted.
-        If Percentage = 0 Then
+        If SecondsDone = 0 Then
             li.SetError()
             Dim FailedFile As New System.IO.FileInfo(txtTarget.Text & "\" & TargetFile)
             If FailedFile.Exists Then
