@@ -98,15 +98,15 @@ Partial Public Class Window1
                 btnConvert.IsEnabled = False
                 Exit Sub
             End If
-            Dim t As String() = _duration.Split(" ")
+            Dim DurationTokens As String() = _duration.Split(" ")
             ' The duration line reads like "Duration: 00:01:23.45, start: ...", so the second
             ' token minus its trailing comma gives "00:01:23.45".
-            _duration = t(1).Substring(0, t(1).Length - 1)
+            _duration = DurationTokens(1).Substring(0, DurationTokens(1).Length - 1)
 
-            Dim k As String() = _video.Split(" ")
+            Dim VideoTokens As String() = _video.Split(" ")
             ' The space-separated token of the Video line that reads like "640x480," is taken as the
             ' picture size; the comma is stripped when the height is parsed.
-            _video = Array.Find(k, Function(s) System.Text.RegularExpressions.Regex.IsMatch(s, "^\d+x\d+,?$"))
+            _video = Array.Find(VideoTokens, Function(s) System.Text.RegularExpressions.Regex.IsMatch(s, "^\d+x\d+,?$"))
 
             Dim resol As String() = _video.Split("x")
             Debug.WriteLine("---------------> " & _video)
